@@ -70,20 +70,22 @@ Module ADGLLink
         m_brancode = CDec(m_brancode).ToString(System.Globalization.CultureInfo.InvariantCulture)
         m_vochtype = Replace(m_vochtype & "", "'", "''")
         m_vochno = Replace(m_vochno & "", "'", "''")
+        ' INT_ADD and INT_LESS write their rows under "INT", so their old rows are cancelled there.
+        mvochtype = If(m_vochtype = "INT_ADD" Or m_vochtype = "INT_LESS", "INT", m_vochtype)
         ' This reset matters because the later "Len(Trim(mErrMessage)) <= 0" guards read this
         ' module-level field. Every failed step exits, so those guards always pass when reached.
         mErrMessage = ""
         ' The gltran rows are cancelled here and deleted at the end, but this routine never
         ' inserts into gltran.
         mQuery = "update gltran" & sYearTag & " set iscancel=1 "
-        mQuery = mQuery + "Where brancode=" & m_brancode & " and vochtype='" & m_vochtype & "' and vochno='" & m_vochno & "' "
+        mQuery = mQuery + "Where brancode=" & m_brancode & " and vochtype='" & mvochtype & "' and vochno='" & m_vochno & "' "
         mErrMessage = exec_sql(dsnCompType, dsnCompStr, mQuery)
         If Len(Trim(mErrMessage)) Then
             MsgBox(mErrMessage & " - " & mQuery)
             Exit Sub
         End If
         mQuery = "update gltranlink" & sYearTag & " set iscancel=1 "
-        mQuery = mQuery + "Where brancode=" & m_brancode & " and vochtype='" & m_vochtype & "' and vochno='" & m_vochno & "' "
+        mQuery = mQuery + "Where brancode=" & m_brancode & " and vochtype='" & mvochtype & "' and vochno='" & m_vochno & "' "
         mErrMessage = exec_sql(dsnCompType, dsnCompStr, mQuery)
         If Len(Trim(mErrMessage)) Then
             MsgBox(mErrMessage & " - " & mQuery)
@@ -97,8 +99,7 @@ Module ADGLLink
         If m_vochtype = "INT_ADD" Then
             Dim rmks As String = "TO RECORD PURCHASES "
             ' From here on m_vochtype is "INT". The ictran filter, the rows written and the
-            ' closing deletes all use "INT", while the cancel statements above used the original
-            ' "INT_ADD".
+            ' closing deletes all use "INT", as the cancel statements above did.
             m_vochtype = "INT"
             mQuery = "Insert Into gltranlink" & sYearTag & "(brancode,vochtype,vochno,vochdate,tranno,"
             mQuery = mQuery + "dracctcode,cracctcode,dramount,cramount,drremarks,crremarks,refno,pctrcode,iscancel) "
@@ -204,9 +205,9 @@ Module ADGLLink
                     mQuery = mQuery + "left join icitemctrl" & sYearTag & " d on d.ctrlcode=c.ctrlcode "
                     mQuery = mQuery + "where (b.iscancel Is null Or b.iscancel<=0) "
                     mQuery = mQuery + "And b.brancode=" & m_brancode & " and b.vochtype='" & m_vochtype & "' and b.vochno='" & m_vochno & "' "
-                    ' One row per combination of voucher, consumption account, refno and pctrcode.
-                    ' tranno is the literal 1 for each of them.
-                    mQuery = mQuery + "group by b.brancode,b.vochtype,b.vochno,b.vochdate,d.conscode,a.refno,a.pctrcode "
+                    ' One row per combination of voucher, consumption and purchase account, refno and
+                    ' pctrcode. tranno is the literal 1 for each of them.
+                    mQuery = mQuery + "group by b.brancode,b.vochtype,b.vochno,b.vochdate,d.conscode,d.purccode,a.refno,a.pctrcode "
                     mErrMessage = exec_sql(dsnCompType, dsnCompStr, mQuery)
                     If Len(Trim(mErrMessage)) Then
                         MsgBox(mErrMessage & " - " & mQuery)
@@ -225,7 +226,7 @@ Module ADGLLink
                     mQuery = mQuery + "left join icitemctrl" & sYearTag & " d on d.ctrlcode=c.ctrlcode "
                     mQuery = mQuery + "where (b.iscancel Is null Or b.iscancel<=0) "
                     mQuery = mQuery + "And b.brancode=" & m_brancode & " and b.vochtype='" & m_vochtype & "' and b.vochno='" & m_vochno & "' "
-                    mQuery = mQuery + "group by b.brancode,b.vochtype,b.vochno,b.vochdate,d.conscode,a.refno,a.pctrcode "
+                    mQuery = mQuery + "group by b.brancode,b.vochtype,b.vochno,b.vochdate,d.conscode,d.purccode,a.refno,a.pctrcode "
                     mErrMessage = exec_sql(dsnCompType, dsnCompStr, mQuery)
                     If Len(Trim(mErrMessage)) Then
                         MsgBox(mErrMessage & " - " & mQuery)
@@ -263,7 +264,7 @@ Module ADGLLink
                 mQuery = mQuery + "left join icitemctrl" & sYearTag & " d on d.ctrlcode=c.ctrlcode "
                 mQuery = mQuery + "where (b.iscancel Is null Or b.iscancel<=0) "
                 mQuery = mQuery + "And b.brancode=" & m_brancode & " and b.vochtype='" & m_vochtype & "' and b.vochno='" & m_vochno & "' "
-                mQuery = mQuery + "group by b.brancode,b.vochtype,b.vochno,b.vochdate,d.conscode,a.refno,a.pctrcode "
+                mQuery = mQuery + "group by b.brancode,b.vochtype,b.vochno,b.vochdate,d.conscode,d.purccode,a.refno,a.pctrcode "
                 mErrMessage = exec_sql(dsnCompType, dsnCompStr, mQuery)
                 If Len(Trim(mErrMessage)) Then
                     MsgBox(mErrMessage & " - " & mQuery)
