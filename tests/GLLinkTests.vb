@@ -10,9 +10,10 @@ Public Class GLLinkTests
              "insert into icitems values ('I1','Widget','C1'), ('I2','Gadget','C2'), ('I3','Bolt','C1')")
     End Sub
 
-    ' Every gltranlink row: type, tranno, accounts, amounts, remarks, summary remarks, refno, iscancel.
+    ' Every gltranlink row: type, tranno, accounts, amounts, remarks (crremarks blank where it is
+    ' drremarks), summary remarks, refno, iscancel.
     Private Function Links() As String
-        Return Rows("select vochtype,tranno,dracctcode,cracctcode,dramount,cramount,drremarks,crremarks," &
+        Return Rows("select vochtype,tranno,dracctcode,cracctcode,dramount,cramount,drremarks,nullif(crremarks,drremarks)," &
                     "drremarksm,refno,iscancel from gltranlink order by vochtype,vochno,tranno,dracctcode")
     End Function
 
@@ -25,10 +26,10 @@ Public Class GLLinkTests
         Run("GenrGLLink", "1", "PUR", "1")
         Run("GenrGLLink", "1", "PRT", "2")
         Assert.Equal(
-            "PRT|1|V1|P1|45.00|45.00|Purchased Returned Item: Widget|Purchased Returned Item: Widget|TO RECORD PURCHASES |R2|0" & vbLf &
-            "PUR|1|P1|V1|480.00|480.00|Purchased Item: Widget|Purchased Item: Widget|TO RECORD PURCHASES |R1|0" & vbLf &
-            "PUR|2|P2|V1|100.00|100.00|Purchased Item: Gadget|Purchased Item: Gadget|TO RECORD PURCHASES |R1|0" & vbLf &
-            "PUR|101|CT|V1|5.00|5.00|To Record Cartage Expenses|To Record Cartage Expenses|TO RECORD PURCHASES |R1|0",
+            "PRT|1|V1|P1|45.00|45.00|Purchased Returned Item: Widget||TO RECORD PURCHASES |R2|0" & vbLf &
+            "PUR|1|P1|V1|480.00|480.00|Purchased Item: Widget||TO RECORD PURCHASES |R1|0" & vbLf &
+            "PUR|2|P2|V1|100.00|100.00|Purchased Item: Gadget||TO RECORD PURCHASES |R1|0" & vbLf &
+            "PUR|101|CT|V1|5.00|5.00|To Record Cartage Expenses||TO RECORD PURCHASES |R1|0",
             Links())
     End Sub
 
@@ -42,18 +43,18 @@ Public Class GLLinkTests
         Run("GenrGLLink", "1", "CSL", "1")
         Run("GenrGLLink", "1", "SRT", "2")
         Assert.Equal(
-            "CSL|1|CU|S1|190.00|190.00|Sold Item: Widget|Sold Item: Widget|TO RECORD SALES ||0" & vbLf &
-            "CSL|1|K1|P1|120.00|120.00|To Record COGS Item: Widget Vendor: Bob|To Record COGS Item: Widget Vendor: Bob|TO RECORD SALES ||0" & vbLf &
-            "CSL|2|CU|S2|50.00|50.00|Sold Item: Gadget|Sold Item: Gadget|TO RECORD SALES ||0" & vbLf &
-            "CSL|101|CU|CT|5.00|5.00|To Record Cartage Expenses|To Record Cartage Expenses|TO RECORD SALES ||0" & vbLf &
-            "CSL|102|CA|CU|10.00|10.00|To Record Cash Collection|To Record Cash Collection|TO RECORD SALES ||0" & vbLf &
-            "CSL|103|CQ|CU|20.00|20.00|To Record Cheque Collection|To Record Cheque Collection|TO RECORD SALES ||0" & vbLf &
-            "CSL|104|CD|CU|30.00|30.00|To Record Collection via Debit/Credit Card|To Record Collection via Debit/Credit Card|TO RECORD SALES ||0" & vbLf &
-            "SRT|1|P1|K1|120.00|120.00|To Record COGS Item: Widget Vendor: Bob|To Record COGS Item: Widget Vendor: Bob|TO RECORD SALES RETURNS ||0" & vbLf &
-            "SRT|1|S1|CU|190.00|190.00|Sold Returned Item: Widget|Sold Returned Item: Widget|TO RECORD SALES RETURNS ||0" & vbLf &
-            "SRT|101|CT|CU|5.00|5.00|To Record Cartage Expenses|To Record Cartage Expenses|TO RECORD SALES RETURNS ||0" & vbLf &
-            "SRT|102|CU|CA|10.00|10.00|To Record Cash Collection|To Record Cash Collection|TO RECORD SALES RETURNS ||0" & vbLf &
-            "SRT|104|CU|CD|30.00|30.00|To Record Collection via Debit/Credit Card|To Record Collection via Debit/Credit Card|TO RECORD SALES RETURNS ||0",
+            "CSL|1|CU|S1|190.00|190.00|Sold Item: Widget||TO RECORD SALES ||0" & vbLf &
+            "CSL|1|K1|P1|120.00|120.00|To Record COGS Item: Widget Vendor: Bob||TO RECORD SALES ||0" & vbLf &
+            "CSL|2|CU|S2|50.00|50.00|Sold Item: Gadget||TO RECORD SALES ||0" & vbLf &
+            "CSL|101|CU|CT|5.00|5.00|To Record Cartage Expenses||TO RECORD SALES ||0" & vbLf &
+            "CSL|102|CA|CU|10.00|10.00|To Record Cash Collection||TO RECORD SALES ||0" & vbLf &
+            "CSL|103|CQ|CU|20.00|20.00|To Record Cheque Collection||TO RECORD SALES ||0" & vbLf &
+            "CSL|104|CD|CU|30.00|30.00|To Record Collection via Debit/Credit Card||TO RECORD SALES ||0" & vbLf &
+            "SRT|1|P1|K1|120.00|120.00|To Record COGS Item: Widget Vendor: Bob||TO RECORD SALES RETURNS ||0" & vbLf &
+            "SRT|1|S1|CU|190.00|190.00|Sold Returned Item: Widget||TO RECORD SALES RETURNS ||0" & vbLf &
+            "SRT|101|CT|CU|5.00|5.00|To Record Cartage Expenses||TO RECORD SALES RETURNS ||0" & vbLf &
+            "SRT|102|CU|CA|10.00|10.00|To Record Cash Collection||TO RECORD SALES RETURNS ||0" & vbLf &
+            "SRT|104|CU|CD|30.00|30.00|To Record Collection via Debit/Credit Card||TO RECORD SALES RETURNS ||0",
             Links())
     End Sub
 
@@ -67,10 +68,10 @@ Public Class GLLinkTests
         Run("GenrGLLink", "1", "RET", "2")
         Run("GenrGLLink", "1", "ADJ", "3")
         Assert.Equal(
-            "ADJ|1|K1|P1|40.00|40.00|TO RECORD ADJUSTMENT |TO RECORD ADJUSTMENT |TO RECORD ADJUSTMENT |R3|0" & vbLf &
-            "DSP|1|K1|P1|100.00|100.00|TO RECORD CONSUMPTION |TO RECORD CONSUMPTION |TO RECORD CONSUMPTION |R1|0" & vbLf &
-            "DSP|1|K2|P2|25.00|25.00|TO RECORD CONSUMPTION |TO RECORD CONSUMPTION |TO RECORD CONSUMPTION |R1|0" & vbLf &
-            "RET|1|P1|K1|30.00|30.00|TO RECORD CONSUMPTION |TO RECORD CONSUMPTION |TO RECORD CONSUMPTION |R2|0",
+            "ADJ|1|K1|P1|40.00|40.00|TO RECORD ADJUSTMENT ||TO RECORD ADJUSTMENT |R3|0" & vbLf &
+            "DSP|1|K1|P1|100.00|100.00|TO RECORD CONSUMPTION ||TO RECORD CONSUMPTION |R1|0" & vbLf &
+            "DSP|1|K2|P2|25.00|25.00|TO RECORD CONSUMPTION ||TO RECORD CONSUMPTION |R1|0" & vbLf &
+            "RET|1|P1|K1|30.00|30.00|TO RECORD CONSUMPTION ||TO RECORD CONSUMPTION |R2|0",
             Links())
     End Sub
 
@@ -107,11 +108,11 @@ Public Class GLLinkTests
         Assert.Equal(
             "HRADV|1|E1|BK|150.00|150.00|Adv|Bank||CH1|0" & vbLf &
             "HRLOAN|1|E2|BK|500.00|500.00|Loan|Bank||CH2|0" & vbLf &
-            "HRPRL|1|410024|E1|1200.00|1200.00|TO RECORD SALARY PAYABLE |TO RECORD SALARY PAYABLE |||0" & vbLf &
-            "INT|1|P1|TR|100.00|100.00|Purchased Item: Widget Vendor: Main|Purchased Item: Widget Vendor: Main||R3|0" & vbLf &
-            "INT|1|TR|S2|80.00|80.00|Sold Item: Gadget Customer: Main|Sold Item: Gadget Customer: Main||R3|0" & vbLf &
-            "VCNT|1|CU|SR|70.00|70.00|Credit|Credit||INV1|0" & vbLf &
-            "VDNT|1|PR|CU|15.00|15.00|Debit|Debit||INV2|0",
+            "HRPRL|1|410024|E1|1200.00|1200.00|TO RECORD SALARY PAYABLE ||||0" & vbLf &
+            "INT|1|P1|TR|100.00|100.00|Purchased Item: Widget Vendor: Main|||R3|0" & vbLf &
+            "INT|1|TR|S2|80.00|80.00|Sold Item: Gadget Customer: Main|||R3|0" & vbLf &
+            "VCNT|1|CU|SR|70.00|70.00|Credit|||INV1|0" & vbLf &
+            "VDNT|1|PR|CU|15.00|15.00|Debit|||INV2|0",
             Links())
     End Sub
 
@@ -125,8 +126,8 @@ Public Class GLLinkTests
             Run("GenrGLLink", "1", "PUR", "1")
             Run("GenrGLLink", "2", "INT_ADD", "3")
         Next
-        Assert.Equal("INT|1|P1|TR|100.00|100.00|Purchased Item: Widget Vendor: |Purchased Item: Widget Vendor: |||0" & vbLf &
-                     "PUR|1|P1|V1|10.00|10.00|Purchased Item: Widget|Purchased Item: Widget|TO RECORD PURCHASES ||0", Links())
+        Assert.Equal("INT|1|P1|TR|100.00|100.00|Purchased Item: Widget Vendor: ||||0" & vbLf &
+                     "PUR|1|P1|V1|10.00|10.00|Purchased Item: Widget||TO RECORD PURCHASES ||0", Links())
 
         Exec("insert into gltran (brancode,vochtype,vochno,acctcode,amount,drcrsign) values (1,'PUR','1','P1',10,1)")
         Run("RemoveGLLink", "1", "PUR", "1")
