@@ -8,7 +8,8 @@ Module MainModule
         Dim conn As ConnectionStringSettings = ConfigurationManager.ConnectionStrings("MODPOCNTUPDT.My.MySettings.MyConnStr")
         dsnCompType = conn.ProviderName
         dsnCompStr = conn.ConnectionString
-        Select Case If(args.Length > 0, args(0), "")
+        Dim command As String = If(args.Length > 0, args(0), "")
+        Select Case command
             Case "GenrGLLink" : GenrGLLink(args(1), args(2), args(3))
             Case "RemoveGLLink" : RemoveGLLink(args(1), args(2), args(3))
             Case "ChckGLVno"
@@ -28,7 +29,7 @@ Module MainModule
             Case "GetItemType" : PrintTable(GetItemType())
             Case "GetCtrlItems" : PrintTable(GetCtrlItems())
             Case Else
-                Console.Error.WriteLine("Unknown command: " & If(args.Length > 0, args(0), ""))
+                Console.Error.WriteLine("Unknown command: " & command)
                 Environment.ExitCode = 1
         End Select
     End Sub
