@@ -36,6 +36,8 @@ Module ADGLLink
         ' first turns Nothing into an empty string before Replace runs.
         m_vochtype = Replace(m_vochtype & "", "'", "''")
         m_vochno = Replace(m_vochno & "", "'", "''")
+        ' GenrGLLink writes INT_ADD and INT_LESS rows under "INT", so they are cancelled there.
+        m_vochtype = If(m_vochtype = "INT_ADD" Or m_vochtype = "INT_LESS", "INT", m_vochtype)
         mQuery = "update gltran" & sYearTag & " set iscancel=1 "
         mQuery = mQuery + "Where brancode=" & m_brancode & " and vochtype='" & m_vochtype & "' and vochno='" & m_vochno & "' "
         mErrMessage = exec_sql(dsnCompType, dsnCompStr, mQuery)

@@ -132,6 +132,8 @@ Public Class GLLinkTests
         Exec("insert into gltran (brancode,vochtype,vochno,acctcode,amount,drcrsign) values (1,'PUR','1','P1',10,1)")
         Run("RemoveGLLink", "1", "PUR", "1")
         Assert.Equal("INT|0" & vbLf & "PUR|1", Rows("select vochtype,iscancel from gltranlink order by vochtype"))
+        Run("RemoveGLLink", "2", "INT_ADD", "3")
+        Assert.Equal("INT|1" & vbLf & "PUR|1", Rows("select vochtype,iscancel from gltranlink order by vochtype"))
         Assert.Equal("1", Rows("select iscancel from gltran"))
     End Sub
 End Class
